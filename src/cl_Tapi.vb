@@ -88,7 +88,8 @@ Public Class cl_Tapi
             Case Else
                 ' This initializes a new TAPI object and replaces oTAPI, so the registration and
                 ' the event handler belong to that new object.
-                Dim list() As String = get_tapi_lines()
+                ' Without lines, as when initializing failed, the generic text below is returned.
+                Dim list() As String = If(get_tapi_lines(), New String() {})
                 For i = 0 To list.Length - 1
                     ' The position in list is used as the index into ia. This matches only while
                     ' every address that is not Nothing comes before the empty slots, as the
@@ -187,9 +188,11 @@ Public Class cl_Tapi
                     Catch ex As Exception
                     End Try
 
-                    ' There is no Try here, so a failure jumps to the outer Catch. It is logged in
-                    ' both files and no state message is sent.
-                    Dim CSnumber2 As String = CSevent.Call.CallInfoString(CALLINFO_STRING.CIS_CALLEDIDNUMBER) 'angerufene Nummer
+                    Dim CSnumber2 As String = "Keine Rufnummer"
+                    Try
+                        CSnumber2 = CSevent.Call.CallInfoString(CALLINFO_STRING.CIS_CALLEDIDNUMBER) 'angerufene Nummer
+                    Catch ex As Exception
+                    End Try
 
                     statusinfo = "Anruf an: " & CSnumber2
 
@@ -290,7 +293,8 @@ Public Class cl_Tapi
         Try
             ' This uses the line chosen in register_line. Before a successful registration ia_a is
             ' Nothing, and the resulting error is shown in a message box.
-            Dim cc As ITBasicCallControl = ia_a.CreateCall(nummer, 16, 8)
+            ' Address type 1 is a phone number, media type 8 is audio.
+            Dim cc As ITBasicCallControl = ia_a.CreateCall(nummer, 1, 8)
             ' False makes Connect return without waiting for the call to be established.
             cc.Connect(False)
         Catch ex As Exception

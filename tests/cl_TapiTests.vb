@@ -63,7 +63,8 @@ Public Class cl_TapiTests
         registriert()
         Dim vorher As Integer = log().Length
         TAPI3Lib.TAPI.SimulateCall("OFFERING;0301234567;100;Jörg Müller")
-        Assert.Equal(New String() {"tel:Klingelt;0301234567;100;Joerg Mueller"}, empfangen.ToArray())
+        TAPI3Lib.TAPI.SimulateCall("OFFERING;0301234567;")
+        Assert.Equal(New String() {"tel:Klingelt;0301234567;100;Joerg Mueller", "tel:Klingelt;0301234567;Keine Rufnummer"}, empfangen.ToArray())
         Assert.Contains("Klingelt;0301234567;100;Joerg Mueller", log().Substring(vorher))
     End Sub
 

@@ -1,8 +1,10 @@
 ' Stand-in for Windows' TAPI 3 (TAPI3Lib, the COM interop of tapi3.dll). These machines have no
 ' TAPI and no COM, so this library plays the telephony host with only the members cl_Tapi uses:
-' the lines are the names in the environment variable TAPI_LINES (separated by ';'), and each
-' line "STATE;caller number;called number[;caller name]" on standard input is a call state on
-' the line registered last.
+' the lines are the names in the environment variable TAPI_LINES (separated by ';'; without it
+' Initialize fails, as TAPI does without its service), and each line "STATE;caller number;called
+' number[;caller name]" on standard input is a call state on the line registered last. An empty
+' field is information the call doesn't have, and reading it fails, as in TAPI. The lines are
+' phone lines: they dial phone numbers (address type 1) only.
 
 Public Enum TAPI_EVENT
     TE_CALLNOTIFICATION = &H4
@@ -36,7 +38,8 @@ Public Class TAPI
     Private Shared reader As Threading.Thread
 
     Public Sub Initialize()
-        For Each name In If(Environment.GetEnvironmentVariable("TAPI_LINES"), "").Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
+        If Environment.GetEnvironmentVariable("TAPI_LINES") Is Nothing Then Throw New InvalidOperationException("The telephony service is not running (TAPI_LINES is not set).")
+        For Each name In Environment.GetEnvironmentVariable("TAPI_LINES").Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
             addresses.Add(New ITAddress(Me, name))
         Next
     End Sub
@@ -111,6 +114,7 @@ Public Class ITAddress
     End Sub
 
     Public Function CreateCall(ByVal pDestAddress As String, ByVal lAddressType As Integer, ByVal lMediaTypes As Integer) As ITBasicCallControl
+        If lAddressType <> 1 Then Throw New ArgumentException("The line dials phone numbers only (address type 1), not address type " & lAddressType & ".")
         Return New ITCallInfo(Me, "", pDestAddress, "")
     End Function
 End Class
@@ -140,6 +144,7 @@ Public Class ITCallInfo
 
     Public ReadOnly Property CallInfoString(ByVal CallInfoStringType As CALLINFO_STRING) As String
         Get
+            If info(CallInfoStringType) = "" Then Throw New InvalidOperationException("The call has no " & CallInfoStringType.ToString() & ".")
             Return info(CallInfoStringType)
         End Get
     End Property
