@@ -129,7 +129,7 @@ Public Class cl_Tapi
                 Case TAPI3Lib.TAPI_EVENT.TE_CALLNOTIFICATION
                     statusinfo = "call notification event has occured"
                     Try
-                        Dim tapicallev As ITCallStateEvent = CType(eobj, ITCallStateEvent)
+                        Dim tapicallev As ITCallNotificationEvent = CType(eobj, ITCallNotificationEvent)
                         Dim callheandled As ITCallInfo = tapicallev.Call
                         Dim Callerid As String
                         Callerid = tapicallev.Call.CallInfoString(CALLINFO_STRING.CIS_CALLERIDNUMBER)
@@ -232,7 +232,7 @@ Public Class cl_Tapi
                             info_bergeben = "Klingelt" & ";" & CSnumber & ";" & CSnumber2
                             If Not callername = "" Then
                                 ' Only lowercase umlauts are replaced.
-                                callername = callername.Replace("ä", "ae").Replace("ö", "oe").Replace("ü", "ue")
+                                callername = callername.Replace("ä", "ae").Replace("ö", "oe").Replace("ü", "ue").Replace(";", "")
                                 info_bergeben &= ";" & callername
                             End If
                             tcp_senden(info_bergeben)

@@ -69,12 +69,12 @@ Public Class TAPI
     ''' <summary>
     ''' Raises one call state on the line registered last, from "STATE;caller number;called
     ''' number[;caller name]" with STATE one of IDLE, INPROGRESS, CONNECTED, DISCONNECTED, OFFERING.
-    ''' A line that does not fit is skipped.
+    ''' The caller name is the rest of the line. A line that does not fit is skipped.
     ''' </summary>
     Public Shared Sub SimulateCall(ByVal line As String)
-        Dim parts() As String = line.Split(";"c)
+        Dim parts() As String = line.Split(New Char() {";"c}, 4)
         Dim state As CALL_STATE
-        If lastRegistered Is Nothing OrElse parts.Length < 3 OrElse parts.Length > 4 OrElse Not [Enum].TryParse("CS_" & parts(0), state) Then Return
+        If lastRegistered Is Nothing OrElse parts.Length < 3 OrElse Not [Enum].TryParse("CS_" & parts(0), state) Then Return
         Dim callinfo As New ITCallInfo(lastRegistered, parts(1), parts(2), If(parts.Length = 4, parts(3), ""))
         callinfo.ChangeState(state)
     End Sub
@@ -167,6 +167,10 @@ Public Class ITCallStateEvent
         [Call] = callinfo
     End Sub
 End Class
+
+Public Interface ITCallNotificationEvent
+    ReadOnly Property [Call] As ITCallInfo
+End Interface
 
 Public Interface ITDigitDetectionEvent
 End Interface
