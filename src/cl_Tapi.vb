@@ -167,16 +167,16 @@ Public Class cl_Tapi
 
                     End Try
                     If CSnumber = "unknown" Then CSnumber = "Keine Rufnummer"
-                    Dim nummerfalsch As Boolean = False
+                    Dim hat_ziffer As Boolean = False
                     ' If no character is a digit, for example "ANONYMOUS", the number becomes
                     ' "Keine Rufnummer". Something like "+4930123" is kept.
                     For i = 0 To CSnumber.Length - 1
                         If IsNumeric(CSnumber(i)) Then
-                            nummerfalsch = True
+                            hat_ziffer = True
                             Exit For
                         End If
                     Next
-                    If Not nummerfalsch Then
+                    If Not hat_ziffer Then
                         CSnumber = "Keine Rufnummer"
                     End If
 
