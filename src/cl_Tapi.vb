@@ -188,13 +188,13 @@ Public Class cl_Tapi
                     Catch ex As Exception
                     End Try
 
-                    Dim CSnumber2 As String = "Keine Rufnummer"
+                    Dim callednumber As String = "Keine Rufnummer"
                     Try
-                        CSnumber2 = CSevent.Call.CallInfoString(CALLINFO_STRING.CIS_CALLEDIDNUMBER) 'angerufene Nummer
+                        callednumber = CSevent.Call.CallInfoString(CALLINFO_STRING.CIS_CALLEDIDNUMBER) 'angerufene Nummer
                     Catch ex As Exception
                     End Try
 
-                    statusinfo = "Anruf an: " & CSnumber2
+                    statusinfo = "Anruf an: " & callednumber
 
                     ' A file named "debug" next to the executable switches on a message box for
                     ' every call state event.
@@ -209,7 +209,7 @@ Public Class cl_Tapi
                             statusinfo = "Verbunden"
                             ' The message format is state;caller;called[;name]. The name is sent
                             ' without ';' because ';' separates the fields.
-                            info_bergeben = "Verbunden;" & CSnumber & ";" & CSnumber2
+                            info_bergeben = "Verbunden;" & CSnumber & ";" & callednumber
                             If callername = "" Then
                                 tcp_senden(info_bergeben)
                             Else
@@ -218,7 +218,7 @@ Public Class cl_Tapi
 
                         Case TAPI3Lib.CALL_STATE.CS_DISCONNECTED 'Hörer Aufgelegt
                             statusinfo = "Getrennt"
-                            info_bergeben = "Getrennt" & ";" & CSnumber & ";" & CSnumber2
+                            info_bergeben = "Getrennt" & ";" & CSnumber & ";" & callednumber
                             tcp_senden(info_bergeben)
 
                         Case TAPI3Lib.CALL_STATE.CS_OFFERING 'Es klingelt
@@ -229,7 +229,7 @@ Public Class cl_Tapi
                             Catch ex As Exception
 
                             End Try
-                            info_bergeben = "Klingelt" & ";" & CSnumber & ";" & CSnumber2
+                            info_bergeben = "Klingelt" & ";" & CSnumber & ";" & callednumber
                             If Not callername = "" Then
                                 ' Only lowercase umlauts are replaced.
                                 callername = callername.Replace("ä", "ae").Replace("ö", "oe").Replace("ü", "ue").Replace(";", "")
@@ -240,7 +240,7 @@ Public Class cl_Tapi
                         ' This state is only logged through statusinfo; nothing is sent.
                         Case TAPI3Lib.CALL_STATE.CS_IDLE 'Leerlauf
                             statusinfo = "Wahl"
-                            info_bergeben = "Wahl" & ";" & CSnumber & ";" & CSnumber2
+                            info_bergeben = "Wahl" & ";" & CSnumber & ";" & callednumber
                         Case Else
                     End Select
                 Case Else
