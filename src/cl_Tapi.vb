@@ -130,7 +130,6 @@ Public Class cl_Tapi
                     statusinfo = "call notification event has occured"
                     Try
                         Dim tapicallev As ITCallNotificationEvent = CType(eobj, ITCallNotificationEvent)
-                        Dim callheandled As ITCallInfo = tapicallev.Call
                         Dim Callerid As String
                         Callerid = tapicallev.Call.CallInfoString(CALLINFO_STRING.CIS_CALLERIDNUMBER)
                         statusinfo = "Anruf von: " & Callerid
@@ -274,7 +273,6 @@ Public Class cl_Tapi
             fs.Close()
         Catch ex As Exception
             ' Logging errors are swallowed so that writing a log never throws to the caller.
-            Dim aas As String = ex.Message
         End Try
     End Sub
 
