@@ -37,7 +37,6 @@ Public Class cl_Tapi
     Dim oAddress As ITAddress
     Dim RegCookie As Integer
     Dim ia(100) As ITAddress
-    Dim ia_a As ITAddress
     Dim tcp As cl_tcp = New cl_tcp
 
     Public info_bergeben As String = ""
@@ -103,7 +102,7 @@ Public Class cl_Tapi
                             ' Only call notification, call state and call info change events reach
                             ' oTAPI_Event while this filter is set.
                             oTAPI.EventFilter = TAPI_EVENT.TE_CALLNOTIFICATION Or TAPI_EVENT.TE_CALLSTATE Or TAPI_EVENT.TE_CALLINFOCHANGE
-                            ia_a = ia(i)
+                            oAddress = ia(i)
                             toReturn = True
                             register_line = "ok"
                         Catch ex As Exception
@@ -289,10 +288,10 @@ Public Class cl_Tapi
     End Sub
     Sub CallNummer(ByVal nummer)
         Try
-            ' This uses the line chosen in register_line. Before a successful registration ia_a is
+            ' This uses the line chosen in register_line. Before a successful registration oAddress is
             ' Nothing, and the resulting error is shown in a message box.
             ' Address type 1 is a phone number, media type 8 is audio.
-            Dim cc As ITBasicCallControl = ia_a.CreateCall(nummer, 1, 8)
+            Dim cc As ITBasicCallControl = oAddress.CreateCall(nummer, 1, 8)
             ' False makes Connect return without waiting for the call to be established.
             cc.Connect(False)
         Catch ex As Exception
